@@ -256,8 +256,7 @@ Partial Public Class MainWindow
                             drive.ProgressText = "Skipped: not empty"
                             ' A skipped drive still counts its whole share, so the overall bar can
                             ' reach 100%.
-                            Dim planUnitsForDrive = plan.Files.Sum(Function(file) Math.Max(file.Length, 1L))
-                            completedUnits = Math.Min(totalUnits, completedUnits + planUnitsForDrive)
+                            completedUnits = Math.Min(totalUnits, completedUnits + planUnits)
                             completedFiles = Math.Min(plannedFileCount, completedFiles + plan.Files.Count)
                             ReportProgress(progress, completedUnits, totalUnits, completedFiles, plannedFileCount, driveName, "", "Skipped: drive is not empty")
                             drive.ProgressPercent = 100
@@ -370,8 +369,7 @@ Partial Public Class MainWindow
                         result.Errors.Add($"{driveName}: {ex.Message}")
                         drive.AddError(ex.Message)
                         drive.ProgressText = "Error"
-                        Dim completedBefore = plan.Files.Sum(Function(file) Math.Max(file.Length, 1L))
-                        completedUnits = Math.Min(totalUnits, completedUnits + completedBefore)
+                        completedUnits = Math.Min(totalUnits, completedUnits + planUnits)
                         completedFiles = Math.Min(plannedFileCount, completedFiles + plan.Files.Count)
                         ReportProgress(progress, completedUnits, totalUnits, completedFiles, plannedFileCount, driveName, "", "Drive unavailable")
                     Finally

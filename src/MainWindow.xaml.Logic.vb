@@ -51,9 +51,9 @@ Partial Public Class MainWindow
         ElseIf selectedMode = DestinationMode.Format Then
             ' An indeterminate check box counts as quick, matching the value later passed to
             ' CopyToDrivesAsync.
-            Dim quickFormat = If(QuickFormatCheckBox.IsChecked.GetValueOrDefault(True), "quick", "full")
+            Dim formatKind = If(QuickFormatCheckBox.IsChecked.GetValueOrDefault(True), "quick", "full")
             Dim labelText = If(String.IsNullOrWhiteSpace(driveLabel), "(no label)", driveLabel)
-            confirmationMessage = "WARNING: This will " & quickFormat &
+            confirmationMessage = "WARNING: This will " & formatKind &
                                   $" format these drives as {GetSelectedFileSystem()} with label {labelText}, permanently removing their existing files and folders:" & Environment.NewLine &
                                   String.Join(Environment.NewLine, selectedDrives.Select(Function(drive) "• " & drive.DisplayName)) & Environment.NewLine &
                                   Environment.NewLine &
